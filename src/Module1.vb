@@ -204,6 +204,8 @@ Public Module Module1
     Public Function ChooseTimeSeries(ByVal TSName As String) As String
         '|au|we|sa#20090829|hr|7|3$ï
 
+        ' TimeSeriesDic keys are upper case, so every lookup below uses the upper-cased name.
+        TSName = TSName.ToUpper
         Dim startstr As String = TSName.Split("|")(0) & "#" & TSName.Split("#")(1).ToUpper 'ignores site factor
 
         Try

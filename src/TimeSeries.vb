@@ -6,7 +6,7 @@ Public Class TimeSeriesChosen
     Public InTravelWt, OnSiteWt As Integer
 
     Sub New(ByVal tSFamilyName As String)
-        TSFamilyName = tSFamilyName
+        Me.TSFamilyName = tSFamilyName
     End Sub
 
     Public Sub SetWeightsForChosenDateAndTime(ByVal At As TimeSpan)
