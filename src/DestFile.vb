@@ -344,6 +344,9 @@ CleanUpAndExit:
                     ' Dests is filled only when not validating.
                     Dests.Add(oNewDest)
                 End If
+            Else
+                OutOfRangeCount += 1
+                OutOfAreaTxt &= lineparts(IdentifyingCodeCol - 1) & vbCrLf
             End If
             RowsReadCount += 1
             sInputLine = srFileReader.ReadLine

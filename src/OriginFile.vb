@@ -304,6 +304,9 @@ Public Class OriginFile
                         End With
                         Origins.Add(thisOrigin) 'item added to Origins array
                     End If
+                Else
+                    OutOfAreaRows += 1
+                    OutOfAreaTxt += OriginRowData(IdentifyingCodeCol - 1) & vbNewLine
                 End If
                 TotalDataRows += 1
                 ' The next line is read after processing, because the skip loop already supplied
