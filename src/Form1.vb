@@ -22,6 +22,10 @@ Public Class Form1
     ''' True until bn_ReadData_Click completes; any selection change sets it again through ResetRun.
     ''' </summary>
     Dim ReReadData As Boolean = True
+    ''' <summary>
+    ''' How many of Origins DoRegionalAdjustment has dealt with.
+    ''' </summary>
+    Dim OriginsAdjusted As Integer = 0
 
 
     ''' <summary>
@@ -644,7 +648,25 @@ Public Class Form1
         tb_OriginsRead.Text = ""
     End Sub
 
+    ''' <summary>
+    ''' Scales the night-time populations of the origins that the last origin file added by the
+    ''' factor RegionalAdjustment gives each of their regions, and lists each adjustment.
+    ''' </summary>
     Public Sub DoRegionalAdjustment(ByVal ValidationOnly As Boolean)
+        For i As Integer = OriginsAdjusted To Origins.Count - 1
+            Dim ori As Origin = Origins(i)
+            For Each Region As String In ori.K_Region
+                If RegionalAdjustment.ContainsKey(Region) Then
+                    Dim Factor As Double = CDbl(RegionalAdjustment(Region))
+                    For Band As Integer = 0 To ori.NightTimeMobilePop.GetLength(0) - 1
+                        ori.NightTimeMobilePop(Band) *= Factor
+                        ori.ImmobilePop(Band) *= Factor
+                    Next
+                    RegionalAdjustmentTxt &= "Origin: " & ori.IdentifyingCode & " region: " & Region & " factor: " & Factor & vbCrLf
+                End If
+            Next
+        Next
+        OriginsAdjusted = Origins.Count
     End Sub
 
     ''' <summary>
@@ -711,6 +733,7 @@ Public Class Form1
             Next
 
             Origins.Clear()
+            OriginsAdjusted = 0
             Dim OriginFileListItem As String
             ' As with dests, a header problem stops reading any further origin files.
             For Each OriginFileListItem In clb_OriginFileName.CheckedItems

@@ -10,7 +10,7 @@ Public MustInherit Class SourceBase
     Public SourceID As Integer
 
     Protected E_SpatialExtent As Integer
-    Protected K_Region() As String
+    Protected Friend K_Region() As String
     Protected DateOfApplic As String
 
     Protected RadiusWeights As New Dictionary(Of Double, Single)
