@@ -565,7 +565,7 @@ Public Class Form1
             Exit Sub
         End If
 
-        ShowFile(DataDirectory & "\validationLogs\" & cmbo_ShowValidationLog.Text)
+        ShowFile(DataDirectory & "\ValidationLogs\" & cmbo_ShowValidationLog.Text)
     End Sub
 
     Private Sub cmbo_ShowDataLog_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbo_ShowDataLog.SelectedIndexChanged
@@ -1632,7 +1632,7 @@ Public Class Form1
     ''' </summary>
     Private Sub cmbo_ResultsAvailable_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbo_ResultsAvailable.SelectedIndexChanged
         If SuppressEvent Then SuppressEvent = False : Exit Sub
-        ReadValuesFromResultsFile(0, MaxCols - 1, 0, MaxRows - 1, DataDirectory & "\results\" & sender.selecteditem & "Disp.txt")
+        ReadValuesFromResultsFile(0, MaxCols - 1, 0, MaxRows - 1, DataDirectory & "\Results\" & sender.selecteditem & "Disp.txt")
     End Sub
     ''' <summary>
     ''' Loads a Disp results file back into Cells. The first 12 lines are skipped because
