@@ -1484,7 +1484,13 @@ Public Class Form1
     ''' </summary>
     Private Sub ShowFile(ByVal FullFileName As String, ByVal Caption As String)
         Try
-            Process.Start(FullFileName)
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                ' Mono's shell execute never reaches the desktop's opener, so xdg-open is called here.
+                If Not File.Exists(FullFileName) Then Throw New FileNotFoundException(FullFileName)
+                Process.Start("xdg-open", """" & Path.GetFullPath(FullFileName) & """")
+            Else
+                Process.Start(FullFileName)
+            End If
         Catch ex As Exception
             MsgBoxShow("File does not exist")
         End Try
