@@ -684,6 +684,7 @@ Public Class Form1
         ImputationUsed = False
         Try
             ReadWarningTxt = ""
+            Array.Clear(ReadWarningCount, 0, ReadWarningCount.Length)
             DataLogTxt = ""
             TimeSeriesErrorTxt = ""
             MobilityErrorTxt = ""
@@ -952,6 +953,7 @@ Public Class Form1
         TotMFDemandNotAvail = 0
         TotWADDemandNotAvail = 0
         RunWarningTxt = ""
+        Array.Clear(RunWarningcount, 0, RunWarningcount.Length)
         If DataReadFailTxt <> "" Then MsgBoxShow("Fatal data probs: " & vbCrLf & DataReadFailTxt) : Exit Sub
 
         If DataReadingSummaryTxt <> "" Then
