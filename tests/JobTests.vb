@@ -93,8 +93,9 @@ Public Class JobTests
         ReadDemo()
         Run("Cap1", #3/15/2010#, "12:00")
         Dim RunLog As String = File.ReadAllText(DataFile("RunLogs", Frm.tb_RunName.Text & "RunLog.txt"))
-        ' D1 has 300 in band Cap1 and D2 150; at 12:00 they hold 80 % and 90 % of them.
-        Assert.Matches("(?m)^D1\t300\t / SHOP / SHOP\t20\t60\t", RunLog)
+        ' D1 has 300 in band Cap1 and D2 150; at 12:00 they hold 80 % and 90 % of them. D1 draws
+        ' 10 % of its base population of 500 from O2, 40 of them at 12:00.
+        Assert.Matches("(?m)^D1\t300\t / SHOP / SHOP\t20\t60\t<40\|50\|O2\|1>\t", RunLog)
         Assert.Matches("(?m)^D2\t150\t / SCHOOL / SCHOOL\t30\t60\t", RunLog)
         Assert.Contains("Dest pop to model: " & vbTab & "375", RunLog)
         Assert.Contains("Origins transferred to dests: " & vbTab & "375", RunLog)
