@@ -1101,9 +1101,9 @@ Public Class Form1
             Case "b"
                 b = 127 + Pop * 128
         End Select
-        r = 255 - Pop * 128
-        g = 255 - Pop * 128
-        b = 255 - Pop * 128
+        If colour <> "r" Then r = 255 - Pop * 128
+        If colour <> "g" Then g = 255 - Pop * 128
+        If colour <> "b" Then b = 255 - Pop * 128
 
     End Sub
     Function Display(ByVal Offsets As String, ByVal PopBand As Integer, ByVal Desc As String) As Boolean
@@ -1128,16 +1128,16 @@ Public Class Form1
         d = 0
         For ColNo = 0 To MaxCols - 1
             For RowNo = 0 To MaxRows - 1
-                ' d becomes the largest value of the chosen layer over all cells. The layer is
-                ' chosen by comparing the whole Offsets string.
-                If Offsets = "1" AndAlso Cells(ColNo, RowNo).Bckgrnd > d Then d = Cells(ColNo, RowNo).Bckgrnd
-                If Offsets = "2" AndAlso Cells(ColNo, RowNo).CellOriginImmobilePop > d Then d = Cells(ColNo, RowNo).CellOriginImmobilePop
-                If Offsets = "3" AndAlso Cells(ColNo, RowNo).CellOriginMobilePopSpreadLD > d Then d = Cells(ColNo, RowNo).CellOriginMobilePopSpreadLD
-                If Offsets = "4" AndAlso Cells(ColNo, RowNo).CellDestPop(PopBand) > d Then d = Cells(ColNo, RowNo).CellDestPop(PopBand)
-                If Offsets = "5" AndAlso Cells(ColNo, RowNo).CellDestPopInTravelSpreadWAD > d Then d = Cells(ColNo, RowNo).CellDestPopInTravelSpreadWAD
-                If Offsets = "6" AndAlso Cells(ColNo, RowNo).CellDestPopOnSiteSpreadLD > d Then d = Cells(ColNo, RowNo).CellDestPopOnSiteSpreadLD
-                If Offsets = "7" AndAlso Cells(ColNo, RowNo).CellNightTimeOriginPop(PopBand) > d Then d = Cells(ColNo, RowNo).CellNightTimeOriginPop(PopBand)
-                If Offsets = "8" AndAlso Cells(ColNo, RowNo).TotPop > d Then d = Cells(ColNo, RowNo).TotPop
+                ' d becomes the largest value of the chosen layers over all cells. Offsets names
+                ' each layer by its digit, so "56" chooses layers 5 and 6.
+                If Offsets.Contains("1") AndAlso Cells(ColNo, RowNo).Bckgrnd > d Then d = Cells(ColNo, RowNo).Bckgrnd
+                If Offsets.Contains("2") AndAlso Cells(ColNo, RowNo).CellOriginImmobilePop > d Then d = Cells(ColNo, RowNo).CellOriginImmobilePop
+                If Offsets.Contains("3") AndAlso Cells(ColNo, RowNo).CellOriginMobilePopSpreadLD > d Then d = Cells(ColNo, RowNo).CellOriginMobilePopSpreadLD
+                If Offsets.Contains("4") AndAlso Cells(ColNo, RowNo).CellDestPop(PopBand) > d Then d = Cells(ColNo, RowNo).CellDestPop(PopBand)
+                If Offsets.Contains("5") AndAlso Cells(ColNo, RowNo).CellDestPopInTravelSpreadWAD > d Then d = Cells(ColNo, RowNo).CellDestPopInTravelSpreadWAD
+                If Offsets.Contains("6") AndAlso Cells(ColNo, RowNo).CellDestPopOnSiteSpreadLD > d Then d = Cells(ColNo, RowNo).CellDestPopOnSiteSpreadLD
+                If Offsets.Contains("7") AndAlso Cells(ColNo, RowNo).CellNightTimeOriginPop(PopBand) > d Then d = Cells(ColNo, RowNo).CellNightTimeOriginPop(PopBand)
+                If Offsets.Contains("8") AndAlso Cells(ColNo, RowNo).TotPop > d Then d = Cells(ColNo, RowNo).TotPop
             Next
         Next
         If d = 0 Then MsgBoxShow("No data to display") : Return False
@@ -1153,14 +1153,14 @@ Public Class Form1
             For RowNo = 0 To MaxRows - 1
                 If Cells(ColNo, RowNo).HasBackGroundValue Then
                     Try
-                        If Offsets = "1" Then Pop2Colour(Cells(ColNo, RowNo).Bckgrnd() / d, r, g, b, "r")
-                        If Offsets = "2" Then Pop2Colour(Cells(ColNo, RowNo).CellOriginImmobilePop / d, r, g, b, "g")
-                        If Offsets = "3" Then Pop2Colour(Cells(ColNo, RowNo).CellOriginMobilePopSpreadLD / d, r, g, b, "g")
-                        If Offsets = "4" Then Pop2Colour(Cells(ColNo, RowNo).CellDestPop(PopBand) / d, r, g, b, "b")
-                        If Offsets = "5" Then Pop2Colour(Cells(ColNo, RowNo).CellDestPopInTravelSpreadWAD / d, r, g, b, "b")
-                        If Offsets = "6" Then Pop2Colour(Cells(ColNo, RowNo).CellDestPopOnSiteSpreadLD / d, r, g, b, "b")
-                        If Offsets = "7" Then Pop2Colour(Cells(ColNo, RowNo).CellNightTimeOriginPop(PopBand) / d, r, g, b, "g")
-                        If Offsets = "8" Then Pop2Colour(Cells(ColNo, RowNo).TotPop / d, r, g, b, "g")
+                        If Offsets.Contains("1") Then Pop2Colour(Cells(ColNo, RowNo).Bckgrnd() / d, r, g, b, "r")
+                        If Offsets.Contains("2") Then Pop2Colour(Cells(ColNo, RowNo).CellOriginImmobilePop / d, r, g, b, "g")
+                        If Offsets.Contains("3") Then Pop2Colour(Cells(ColNo, RowNo).CellOriginMobilePopSpreadLD / d, r, g, b, "g")
+                        If Offsets.Contains("4") Then Pop2Colour(Cells(ColNo, RowNo).CellDestPop(PopBand) / d, r, g, b, "b")
+                        If Offsets.Contains("5") Then Pop2Colour(Cells(ColNo, RowNo).CellDestPopInTravelSpreadWAD / d, r, g, b, "b")
+                        If Offsets.Contains("6") Then Pop2Colour(Cells(ColNo, RowNo).CellDestPopOnSiteSpreadLD / d, r, g, b, "b")
+                        If Offsets.Contains("7") Then Pop2Colour(Cells(ColNo, RowNo).CellNightTimeOriginPop(PopBand) / d, r, g, b, "g")
+                        If Offsets.Contains("8") Then Pop2Colour(Cells(ColNo, RowNo).TotPop / d, r, g, b, "g")
                     Catch ex As Exception
                         MsgBoxShow(ex.Message)
                     End Try
@@ -1219,7 +1219,7 @@ Public Class Form1
         For i = 0 To cmbo_PopBand.Items.Count - 1
             If cmbo_PopBand.Items(i) = cmbo_ResultsAvailable.SelectedItem.split("~")(1) Then PopBand = i
         Next
-        If PopBand = -1 Then MsgBoxShow("No data to display")
+        If PopBand = -1 Then MsgBoxShow("No data to display") : Exit Sub
         Display(Offsets, PopBand, sender.text.replace("Show ", "") & " for results file: " & cmbo_ResultsAvailable.SelectedItem)
     End Sub
 

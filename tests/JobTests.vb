@@ -46,7 +46,8 @@ Public Class JobTests
         Dim Sq As Integer = Frm.pb.Width \ MaxCols
         Dim Map As Bitmap = Frm.pb.Image
         Assert.Equal(MaxCols * Sq, Map.Width)
-        Assert.Equal(Color.FromArgb(127, 127, 127).ToArgb, Map.GetPixel(1, (MaxRows - 1) * Sq + 1).ToArgb)
+        ' The background is drawn in shades of red: its largest value at full strength.
+        Assert.Equal(Color.FromArgb(255, 127, 127).ToArgb, Map.GetPixel(1, (MaxRows - 1) * Sq + 1).ToArgb)
         ' The analysis area starts three cells in: its bottom edge is drawn in red.
         Assert.Equal(Color.Red.ToArgb, Map.GetPixel(3 * Sq + 5, (MaxRows - 3) * Sq - 1).ToArgb)
     End Sub
@@ -119,6 +120,9 @@ Public Class JobTests
         Assert.Equal(270, OnSite, 6)
         Press(Frm.bn_ShowDestsOnSite)
         Assert.Equal("24/7 Currently displaying Dests OnSite spread for results file: " & FirstRun, Frm.Text)
+        ' Show both draws the in-travel and on-site layers together.
+        Press(Frm.bn_ShowBoth)
+        Assert.Equal("24/7 Currently displaying both for results file: " & FirstRun, Frm.Text)
     End Sub
 
     <Fact>
