@@ -284,7 +284,7 @@ CleanUpAndExit:
             End If
             Dim lineparts() As String
             'get rid of unwanted commas inside description string
-            If sInputLine.Substring(0, 1) = Chr(34) Then
+            If sInputLine.StartsWith(Chr(34)) Then
                 Dim pos As Integer = sInputLine.IndexOf(Chr(34) & ",", 1)
                 If pos = -1 Then
                     'no end "
@@ -299,7 +299,7 @@ CleanUpAndExit:
             End If
 
             'pad out line length if needed
-            If lineparts.GetLength(0) < DataColumns - 1 Then ReDim Preserve lineparts(DataColumns - 1)
+            If lineparts.GetLength(0) < DataColumns Then ReDim Preserve lineparts(DataColumns - 1)
 
             'location (has prevalence in testing)
             Dim x As Double = GetSingleData("x value at row: " & RowCount, Nothing, XCol, lineparts, AddressOf ConvertStringToSingle, MiscDefaultCount) - StudyArea_x1

@@ -20,7 +20,7 @@ Public Class OriginFile
     ''' otherwise the accumulated warnings, or a single message when the type or population count
     ''' check fails.
     ''' </summary>
-    Public Function ReadFileHeader(ByVal srFileReader As StreamReader, ByVal text As String, ByVal cmbo_OriginPops As ComboBox) As String
+    Public Function ReadFileHeader(ByVal srFileReader As StreamReader, ByRef text As String, ByVal cmbo_OriginPops As ComboBox) As String
         Dim NoOfPops As Integer
         Dim Top11() As Integer = Nothing
         Dim ValidationErrorTxt As String = ""
@@ -207,7 +207,7 @@ Public Class OriginFile
         Dim TotalPop(NoOfPopCols) As Double
         Dim OriginRowData As String()
         Dim x_Centroid As Double
-        Dim y_Centroid As Integer
+        Dim y_Centroid As Double
         Dim PopCode As String
         Dim Pop() As Integer
         Dim SpatialExtent As Integer
@@ -241,12 +241,14 @@ Public Class OriginFile
                 frm1.ProgressBar1.Value = RowCount
                 ' Only the first column may be quoted. For "A,B",1,2 the fields become A,B then 1
                 ' then 2.
-                If sInputLine.Substring(0, 1) = Chr(34) Then 'text in first column contains comma
+                If sInputLine.StartsWith(Chr(34)) Then 'text in first column contains comma
                     Dim WhereTextCodeEnds As Integer = sInputLine.IndexOf(Chr(34) & ",", 1)
                     ' Without a closing quote followed by a comma, the remaining rows are not
                     ' read.
                     If WhereTextCodeEnds = -1 Then
                         DataReadFailTxt += "Columns 1 invalid at row " & RowCount & vbNewLine
+                        frm1.ProgressBar1.Visible = False
+                        srFileReader.Close()
                         Exit Sub
                     End If
                     OriginRowData = ("DummyFirstCol," & sInputLine.Substring(WhereTextCodeEnds + 2)).Split(",")
@@ -254,7 +256,7 @@ Public Class OriginFile
                 Else
                     OriginRowData = sInputLine.Split(",")
                 End If
-                If OriginRowData.GetLength(0) < DataColumns - 1 Then
+                If OriginRowData.GetLength(0) < DataColumns Then
                     ReDim Preserve OriginRowData(DataColumns - 1)
                 End If 'extends array for when data has been deliberately left blank at end of line
 

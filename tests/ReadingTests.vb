@@ -45,6 +45,19 @@ Public Class ReadingTests
     End Sub
 
     <Fact>
+    Public Sub ShortRowsArePaddedAndEmptyRowsFailAlone()
+        Dim Dests As String = DataFile("Dests", "dests.csv")
+        File.WriteAllText(Dests, File.ReadAllText(Dests).Replace("D2,1400,1200,300,,,SCHOOL,,", vbCrLf & "D2,1400,1200,300,,,SCHOOL,"))
+        Dim Homes As String = DataFile("Origins", "homes.csv")
+        File.WriteAllText(Homes, File.ReadAllText(Homes).Replace("O4,", vbCrLf & "O4,"))
+        ReadDemo()
+        Assert.Equal("No data available for: x value at row: 2" & vbCrLf & "No data available for: y value at row: 2" & vbCrLf &
+                     "No data available for: x value at row: 4" & vbCrLf & "No data available for: y value at row: 4" & vbCrLf, DataReadFailTxt)
+        Assert.Equal("2", Frm.tb_DestsRead.Text)
+        Assert.Equal("4", Frm.tb_OriginsRead.Text)
+    End Sub
+
+    <Fact>
     Public Sub RowsOutsideTheStudyAreaAreCountedAndNamed()
         ReadDemo()
         Assert.Contains("1 rows of " & Folder & "\Dests\dests.csv are out of study area:" & vbCrLf & "D3" & vbCrLf, ReadWarningTxt)
