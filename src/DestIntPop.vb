@@ -99,7 +99,7 @@ Friend Class DestIntPop
             Case Is > 0
                 Do
                     Dim T As Integer = random.Next(0, CellsInfluenced.Count)
-                    If CellsInfluenced(T).ScratchPop >= 0 Then
+                    If CellsInfluenced(T).ScratchPop > 0 Then
                         'allocate to all with at least on event
                         CellsInfluenced(T).ScratchPop -= 1
                         y -= 1

@@ -326,6 +326,7 @@ Public Module Module1
                                                        CType(TimeStr.Split(":")(2), Integer) _
                                                        ), CType(s.Split(",")(1), Integer))
         Next
+        Input.Close()
         ' Add throws if TSName is already loaded.
         TimeSeriesDic.Add(TSName, Result)
     End Sub

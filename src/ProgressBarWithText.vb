@@ -36,7 +36,9 @@ Friend Class ProgressBarWithText
     Private Sub UpdateLabel()
         ' Text drawn this way is lost on the next repaint, so it is redrawn on every change.
         Dim g As Graphics = Me.CreateGraphics()
-        g.DrawString(Txt, New Font("Verdana", 8, FontStyle.Regular), New SolidBrush(Color.Black), 50, 4)
+        Using f As New Font("Verdana", 8, FontStyle.Regular)
+            g.DrawString(Txt, f, Brushes.Black, 50, 4)
+        End Using
         g.Dispose()
     End Sub
 End Class

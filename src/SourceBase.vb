@@ -80,11 +80,11 @@ Public MustInherit Class SourceBase
         Dim r, r1 As Double
         For Each cell As Cell In CellsInfluenced
             r = cell.distToPointSq(x, y)
-            If cell.distToPoint(x, y) > E_SpatialExtent Then r1 = 0
             ' The weight (d1 - r) / (d1 + r) is 1 at the source, 0 at distance MBD, and negative
             ' beyond. Example: MBD 200 and a cell at 100 give (40000 - 10000) / (40000 + 10000) =
-            ' 0.6.
+            ' 0.6. Cells beyond the spatial extent get 0.
             r1 = (d1 - r) / (d1 + r)
+            If cell.distToPoint(x, y) > E_SpatialExtent Then r1 = 0
             If r1 > 0 Then cell.ScratchWeight = r1 Else cell.ScratchWeight = 0
         Next
         Dim tot_weight As Double
