@@ -265,7 +265,7 @@ CleanUpAndExit:
         Dim OutOfRangeCount As Integer = 0
         OutOfAreaTxt = ""
         Dim RowsReadCount As Integer = 0
-        Dim Destcount_o As Object = 0
+        Dim DestCount As Integer = 0
         ' From here on RowCount counts data rows only and drives the progress bar.
         RowCount = 0
         Dim shortFN As String = ShortFileName(FileName)
@@ -310,7 +310,7 @@ CleanUpAndExit:
             If ValidationOnly OrElse (Math.Floor(x / csize) >= 0 AndAlso Math.Floor(x / csize) <= MaxCols - 1 AndAlso Math.Floor(y / csize) >= 0 AndAlso Math.Floor(y / csize) <= MaxRows - 1) Then
                 ' Only accepted rows are counted, so dest numbers run 1, 2, 3... without gaps
                 ' across in-range rows.
-                Destcount_o += 1
+                DestCount += 1
                 Dim Ident As String = GetSingleStringData(shortFN & " - IdentifyingCode at row: " & RowCount, Nothing, IdentifyingCodeCol, lineparts, AddressOf ConvertStringToObject, MiscDefaultCount)
                 Dim popcaparray() As Integer = GetIntArrayData(shortFN & " - Population for : " & Ident, PopCapFactorDefault, PopCapFactorCols, lineparts, PopDefaultCount, AddressOf PercentageCalc)
                 Dim ts As TimeSeriesChosen = Nothing
@@ -326,9 +326,9 @@ CleanUpAndExit:
                 Dim oNewDest As Dest
                 ' RealPop selects the dest type and the converter used for the base population.
                 If RealPop Then
-                    oNewDest = New DestRealPop(CInt(Destcount_o), Ident, x, y, CDbl(GetSingleData(shortFN & " - BasePop for: " & Ident, Nothing, PopCol, lineparts, AddressOf ConvertStringToSingle, MiscDefaultCount)), popcaparray, ts, R_SpatialRangeProfile, F_MajorFlows, E_SpatialExtent, DateofApplic)
+                    oNewDest = New DestRealPop(DestCount, Ident, x, y, CDbl(GetSingleData(shortFN & " - BasePop for: " & Ident, Nothing, PopCol, lineparts, AddressOf ConvertStringToSingle, MiscDefaultCount)), popcaparray, ts, R_SpatialRangeProfile, F_MajorFlows, E_SpatialExtent, DateofApplic)
                 Else
-                    oNewDest = New DestIntPop(CInt(Destcount_o), Ident, x, y, CDbl(GetSingleData(shortFN & " - BasePop for: " & Ident, Nothing, PopCol, lineparts, AddressOf ConvertStringxGranularityToInt, MiscDefaultCount)), popcaparray, ts, R_SpatialRangeProfile, F_MajorFlows, E_SpatialExtent, DateofApplic)
+                    oNewDest = New DestIntPop(DestCount, Ident, x, y, CDbl(GetSingleData(shortFN & " - BasePop for: " & Ident, Nothing, PopCol, lineparts, AddressOf ConvertStringxGranularityToInt, MiscDefaultCount)), popcaparray, ts, R_SpatialRangeProfile, F_MajorFlows, E_SpatialExtent, DateofApplic)
                 End If
                 If Not ValidationOnly Then
                     'perform Cell background value checks

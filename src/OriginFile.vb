@@ -22,7 +22,7 @@ Public Class OriginFile
     ''' </summary>
     Public Function ReadFileHeader(ByVal srFileReader As StreamReader, ByRef text As String, ByVal cmbo_OriginPops As ComboBox) As String
         Dim NoOfPops As Integer
-        Dim Top11() As Integer = Nothing
+        Dim PopNameCols() As Integer = Nothing
         Dim ValidationErrorTxt As String = ""
         RowCount = 0
 
@@ -72,7 +72,7 @@ Public Class OriginFile
                     RowTitle = sInputLine.Split(",")(0)
                     ReDim PopFactorDefault(NoOfPopCols - 1)
                     ReDim PopFactorCols(NoOfPopCols - 1)
-                    ReDim Top11(NoOfPops - 1)
+                    ReDim PopNameCols(NoOfPops - 1)
 
                     Dim sum As Integer = 0
                     Dim newtext As String = ""
@@ -90,10 +90,10 @@ Public Class OriginFile
                     For i = 0 To NoOfPopCols - 1
                         PopFactorCols(i) = sInputLine.Split(",")(i + NoOfPops + 1)
                     Next
-                    ' Top11 takes the same column numbers as PopFactorCols. It is used later to
-                    ' pick population names from the header row.
+                    ' PopNameCols takes the same column numbers as PopFactorCols. It is used later
+                    ' to pick population names from the header row.
                     For i = 0 To NoOfPops - 1
-                        Top11(i) = sInputLine.Split(",")(i + NoOfPops + 1)
+                        PopNameCols(i) = sInputLine.Split(",")(i + NoOfPops + 1)
                     Next
             End Select
             sInputLine = srFileReader.ReadLine : RowCount += 1 'TimeProfile
@@ -180,12 +180,12 @@ Public Class OriginFile
 
         ' The header row's field count sets the width that short data rows are padded to.
         DataColumns = sInputLine.Split(",").GetLength(0) 'to identify column references for PopulationFactor and Mobility
-        ' Only the first origin file fills the combo box. The column numbers in Top11 count from
-        ' 1, hence the -1.
+        ' Only the first origin file fills the combo box. The column numbers in PopNameCols count
+        ' from 1, hence the -1.
         If FirstOriginFileRead Then
             cmbo_OriginPops.Items.Clear()
             For i = 0 To NoOfPops - 1
-                cmbo_OriginPops.Items.Add(sInputLine.Split(",")(Top11(i) - 1)) 'add populations to combo box
+                cmbo_OriginPops.Items.Add(sInputLine.Split(",")(PopNameCols(i) - 1)) 'add populations to combo box
             Next i
             cmbo_OriginPops.SelectedIndex = -1 : cmbo_OriginPops.Text = ""
             FirstOriginFileRead = False
