@@ -158,14 +158,14 @@ Friend MustInherit Class Dest
         ' Sqrt(0.8) = 11.18.
         RadiiOfBands(Count - 1) = RadiiOfBands(Count - 2) / Math.Sqrt(1 - Weights(Count - 1) / 100)
 
-        Dim IndexLastNegativeWt As Integer = 0
+        Dim IndexLastPositiveWt As Integer = 0
         For Band = 0 To Count - 1
-            If Weights(Band) > 0 Then IndexLastNegativeWt = Band
+            If Weights(Band) > 0 Then IndexLastPositiveWt = Band
         Next Band
         Me.RadiusWeights.Clear()
         Me.PercentageInWADInnerRadius = Weights(0)
 
-        For Band = 0 To IndexLastNegativeWt
+        For Band = 0 To IndexLastPositiveWt
             Me.RadiusWeights.Add(RadiiOfBands(Band), Weights(Band))
 
         Next
@@ -207,7 +207,7 @@ Friend MustInherit Class Dest
 
         Dim C As Cell
         Dim LocallyDispersedPopThisDest As Double = 0
-        Dim LocallyDispersedOnSitePopothinStudyAreaThisDest As Double = 0
+        Dim LocallyDispersedOnSitePopWithinStudyAreaThisDest As Double = 0
         ' When both weights are zero nothing is spread, which also avoids dividing by zero.
         If InTravelWt() + OnSiteWt() > 0 Then
             ' On-site share of the population that was met. With PopAtT 400, 40 not met, 30 in
@@ -222,9 +222,9 @@ Friend MustInherit Class Dest
 
             ' The same share, less the flows from outside the study area. The log shows the
             ' outside part as the difference.
-            LocallyDispersedOnSitePopothinStudyAreaThisDest = (PopAtT(Band) - DestMFDemandNotMet - DestWADDemandNotMet - DestTotMajorFlowOutsideStudyArea) * OnSiteWt() / (InTravelWt() + OnSiteWt())
+            LocallyDispersedOnSitePopWithinStudyAreaThisDest = (PopAtT(Band) - DestMFDemandNotMet - DestWADDemandNotMet - DestTotMajorFlowOutsideStudyArea) * OnSiteWt() / (InTravelWt() + OnSiteWt())
         End If
-        RunLogFileWriter.WriteLine(vbTab & LocallyDispersedPopThisDest - LocallyDispersedOnSitePopothinStudyAreaThisDest & vbTab & LocallyDispersedOnSitePopothinStudyAreaThisDest & vbTab & CellsInLocalDispersion.Count)
+        RunLogFileWriter.WriteLine(vbTab & LocallyDispersedPopThisDest - LocallyDispersedOnSitePopWithinStudyAreaThisDest & vbTab & LocallyDispersedOnSitePopWithinStudyAreaThisDest & vbTab & CellsInLocalDispersion.Count)
     End Sub
     Public Sub DoMajorFlow(Band As Integer)
         Dim OriginWithMajorFlowOutsideStudyArea As String = ""
@@ -322,7 +322,7 @@ Friend MustInherit Class Dest
         Dim C As Cell
         Dim TotalScratchWeight As Double = 0
         For Each C In Cells
-            Dim DistanceFromTarget As Double = C.DistToPoint(x, y)
+            Dim DistanceFromTarget As Double = C.distToPoint(x, y)
             C.ScratchWeight = 0
             For Each Radius In RadiusWeights.Keys
                 ' A cell takes the weight of the first radius that reaches it. Radii are added in
@@ -381,30 +381,30 @@ Friend MustInherit Class Dest
     End Sub
 
     Function MaxRadius() As Double
-        Dim Radi As Double
+        Dim Radius As Double
 
-        For Each Radi In RadiusWeights.Keys
+        For Each Radius In RadiusWeights.Keys
 
         Next
 
-        Return Radi
+        Return Radius
     End Function
 
     Function OriginsInWideAreaDispersal(CellsInWideAreaDispersal As List(Of Cell)) As List(Of Origin)
         Dim OriginsFound As New List(Of Origin)
-        Dim IsInRangedOrigin As Integer = 0
+        Dim OriginsInRangeCount As Integer = 0
         For Each C In CellsInWideAreaDispersal
             ' Every origin in range is counted for the log, but origins already claimed by a major
             ' flow are not returned.
             For Each O As Origin In C.OriginsInCell
-                IsInRangedOrigin += 1
+                OriginsInRangeCount += 1
                 If Not O.MajorFlowRemoved Then
                     OriginsFound.Add(O)
                 End If
             Next
             C = Nothing
         Next
-        RunLogFileWriter.Write(vbTab & IsInRangedOrigin)
+        RunLogFileWriter.Write(vbTab & OriginsInRangeCount)
 
         Return OriginsFound
     End Function

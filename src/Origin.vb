@@ -22,10 +22,10 @@ Friend MustInherit Class Origin
             End If
         Next
         Me.DateOfApplic = dateOfApplic
-        ' Nminus1 is the number of pipe-separated parts; for example, "a|b" gives 2.
-        Dim Nminus1 As Integer = K_RegionPiped.Split("|"c).GetLength(0)
-        ReDim K_Region(0 To Nminus1 - 1)
-        For i As Integer = 0 To Nminus1 - 1
+        ' RegionCount is the number of pipe-separated parts; for example, "a|b" gives 2.
+        Dim RegionCount As Integer = K_RegionPiped.Split("|"c).GetLength(0)
+        ReDim K_Region(0 To RegionCount - 1)
+        For i As Integer = 0 To RegionCount - 1
             K_Region(i) = K_RegionPiped.Split("|"c)(i)
         Next
     End Sub
