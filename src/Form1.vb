@@ -457,8 +457,7 @@ Public Class Form1
     ''' never negative. The cell must hold a number no greater than 1, so 1 (24:00) is accepted.
     ''' Each time must be strictly later than PreviousTicksValue; callers pass -1 for the first row.
     ''' </summary>
-    Private Function GetTicks(ByVal WorkSheet As Object, ByVal row As Integer, ByVal col As Integer, ByVal PreviousTicksValue As Long, ByVal FileName As String) As Long
-        Dim ws As Object = WorkSheet
+    Private Function GetTicks(ByVal ws As Object, ByVal row As Integer, ByVal col As Integer, ByVal PreviousTicksValue As Long, ByVal FileName As String) As Long
         If ws.cells(row, col).value.gettype.name <> "Double" Then
             FailMessage("Invalid time in row: " & CStr(row) & ", col: " & CStr(col) & " for " & FileName)
             GetTicks = -1
@@ -1020,10 +1019,10 @@ Public Class Form1
             ProgressBar1.SetTxt("Calc Destinations")
             ' Sorts Dests in place, so the list keeps this order after the run.
             Dests.Sort(New Dest.CompareSizeOfWADInnerRadius)
-            Dim TotPopMsgCount As Integer = 0
+            Dim DestsCalculatedCount As Integer = 0
             For Each dst As Dest In Dests
-                TotPopMsgCount += 1
-                ProgressBar1.Value = TotPopMsgCount
+                DestsCalculatedCount += 1
+                ProgressBar1.Value = DestsCalculatedCount
                 dst.CalcDest(cmbo_PopBand.SelectedIndex)
             Next
 
@@ -1674,16 +1673,16 @@ Public Class Form1
             Dim x As Integer, y As Integer
 
             ProgressBar1.SetTxt("Column processed")
-            Dim NoOfCellsReadMinusOne As Integer = 0
-            Dim NoOfCellsReadMinusOneTot As Single = 0
+            Dim NoOfCellsRead As Integer = 0
+            Dim LDPopTot As Single = 0
             For x = x1 To x2
                 ProgressBar1.Value = x + 1 - x1
                 For y = y1 To y2
-                    NoOfCellsReadMinusOne += 1
+                    NoOfCellsRead += 1
                     With Cells(x, y)
                         Dim strLine As String
                         strLine = srResultsReader.ReadLine
-                        NoOfCellsReadMinusOneTot += strLine.Split(vbTab)(2)
+                        LDPopTot += strLine.Split(vbTab)(2)
                         ' Values are parsed with the current culture's number format, the same
                         ' format used when WriteResultsFile turned them into text.
                         .CellOriginMobilePopSpreadLD = strLine.Split(vbTab)(2)

@@ -142,8 +142,7 @@ Public Module Module1
 
     Public Function Format(ByVal Pop As Double) As String
         ' The implicit conversion uses the current culture's number format.
-        Dim t As String = Pop
-        Return t
+        Return Pop
     End Function
 
     Public Function WithinAnalysisArea(ByVal x As Double, ByVal y As Double) As Boolean
