@@ -469,7 +469,7 @@ Public Class Form1
             Exit Function
         End If
         'otherwise get the time value - as 100's of n secs
-        Dim ticks As Long = ws.cells(row, col).Value * 86400 * 10000000
+        Dim ticks As Long = ws.cells(row, col).Value * TimeSpan.TicksPerDay
         ' Ticks are the day fraction times 86400 seconds times 10,000,000 per second. For example,
         ' 0.5 gives 432,000,000,000 ticks, which is 12:00.
         If ticks <= PreviousTicksValue Then
@@ -497,7 +497,7 @@ Public Class Form1
                 Exit Do
             End If
 
-            Dim ticks As Long = ws.cells(rc, 1).Value * 86400 * 10000000
+            Dim ticks As Long = ws.cells(rc, 1).Value * TimeSpan.TicksPerDay
             If ticks <= PreviousTicks Then
                 MsgBoxShow("Times must increase for each slot")
                 Exit Do
