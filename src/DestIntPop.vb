@@ -68,7 +68,7 @@ Friend Class DestIntPop
                     LoopCount += 1
                 Loop While y <> 0
         End Select
-        Pop = Array.ConvertAll(PopArr, Function(a) Double.Parse(a))
+        Pop = Array.ConvertAll(PopArr, Function(a) CDbl(a))
     End Sub
 
     ''' <summary>
